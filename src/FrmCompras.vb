@@ -54,8 +54,8 @@ Public Class FrmCompras
         Dim name As String = Assembly.GetExecutingAssembly.Location
         ' GetPathRoot of the system folder gives the drive root, for example "C:\", so the
         ' shortcut goes to C:\SierraWebApi\Compras_POST.lnk.
-        If (Not File.Exists(Path.GetPathRoot(Environment.SystemDirectory) & "SierraWebApi\Compras_POST.lnk")) Then
-            CreateShortCut(name, Path.GetPathRoot(Environment.SystemDirectory) & "SierraWebApi\", "Compras_POST")
+        If (Not File.Exists(Path.GetPathRoot(Environment.SystemDirectory & Path.DirectorySeparatorChar) & "SierraWebApi\Compras_POST.lnk")) Then
+            CreateShortCut(name, Path.GetPathRoot(Environment.SystemDirectory & Path.DirectorySeparatorChar) & "SierraWebApi\", "Compras_POST")
         End If
 
         AddToTxbTask(myStr & vbNewLine & str)

@@ -10,7 +10,7 @@ Module VarsSubs
     ''' Every path below derives from the root of the Windows system drive. With Windows in
     ''' C:\Windows this gives "C:\SierraDocs\", so nothing here depends on the current directory.
     ''' </summary>
-    Public mPathDocs As String = IO.Path.GetPathRoot(Environment.SystemDirectory) + "SierraDocs\"
+    Public mPathDocs As String = IO.Path.GetPathRoot(Environment.SystemDirectory & IO.Path.DirectorySeparatorChar) + "SierraDocs\"
     Public mPathAppDocs As String = mPathDocs + "WebApi_App_Pdv\"
     Public mPathINIFile As String = mPathAppDocs + "Cfg\settings.ini"
     Public mPathDBFile As String = mPathAppDocs + "Cfg\ComprasPOST.db"

@@ -165,7 +165,7 @@ Public Class FrmCompras
             Dim objEncoding = New UTF8Encoding(False)
             ' The raw result is saved before parsing, so it stays on disk even if parsing fails. A
             ' write failure is only logged and the run goes on.
-            Using file As StreamWriter = New StreamWriter(mPathAppDocs & "data\comprasInternal.json", False, encoding:=objEncoding)
+            Using file As StreamWriter = New StreamWriter(mPathAppDocs & "Data\comprasInternal.json", False, encoding:=objEncoding)
                 ' ** Grabamos el archivo data ** '
                 file.Write(sptrData)
             End Using

@@ -745,8 +745,8 @@ Module VarsSubs
                     comSQLite.Parameters.Add("@lastDate", DbType.DateTime)
                     ' The current time is always stored, and dataRun.lastDate is not used.
                     comSQLite.Parameters("@lastDate").Value = Date.Now
-                    comSQLite.Parameters.Add("@lastCount", DbType.Int32)
-                    comSQLite.Parameters("@lastCount").Value = dataRun.lastCount
+                    comSQLite.Parameters.Add("@LastCount", DbType.Int32)
+                    comSQLite.Parameters("@LastCount").Value = dataRun.lastCount
 
                     conSQLite.Open()
                     comSQLite.ExecuteNonQuery()

@@ -23,8 +23,8 @@ Friend Module Sandbox
         Return form
     End Function
 
-    Function Scalar(ByVal sql As String) As Object
-        Using conn As New System.Data.SQLite.SQLiteConnection(mStrSQLiteConnString)
+    Function Scalar(ByVal sql As String, Optional ByVal file As String = Nothing) As Object
+        Using conn As New System.Data.SQLite.SQLiteConnection("Data Source=" & If(file, mPathDBFile))
             conn.Open()
             Return New System.Data.SQLite.SQLiteCommand(sql, conn).ExecuteScalar()
         End Using

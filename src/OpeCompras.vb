@@ -68,7 +68,7 @@ Namespace Global.SierraApiPdv
                 result.lastRun = lastRun
                 result.status = "200"
             Catch ex As Exception
-                result = New PdvOrders_Structures.ComprasInternal With {.status = "500", .msg = ex.Message, .lastRun = lastRun}
+                result = New PdvOrders_Structures.ComprasInternal With {.status = "500", .msg = ex.Message}
                 WriteActivityLog("GenerateCompras - " & ex.Message, 2)
             End Try
             Return JsonConvert.SerializeObject(result)

@@ -91,6 +91,7 @@ Public Class SendTests
 
     ''' <summary>Clicks Generar y Enviar Archivo and waits for the worker's last word.</summary>
     Private Shared Function Send(ByVal form As FrmCompras) As String
+        form.TxbTask.Clear()
         form.BtnSend.PerformClick()
         Dim until As Date = Date.Now.AddSeconds(60)
         Do

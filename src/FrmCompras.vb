@@ -35,6 +35,7 @@ Public Class FrmCompras
                 If Environment.GetCommandLineArgs(i).StartsWith("/p") Then
                     SendFile()
                     Application.Exit()
+                    Exit Sub
                 End If
             Next i
 
@@ -198,47 +199,50 @@ Public Class FrmCompras
                 ' lastCount 0 means nothing is posted and no rows are stored.
                 If ComprasInternal.lastRun.lastCount > 0 Then
                     Dim length As Integer = sptrData_send.Length
-                    Dim STS As New StringContent(sptrData_send, Encoding.UTF8, "application/json")
-                    Dim client = New HttpClient()
-                    client.DefaultRequestHeaders.Accept.Clear()
-                    client.DefaultRequestHeaders.Accept.Add(
-                        New MediaTypeWithQualityHeaderValue("application/json"))
-                    ' 160 seconds.
-                    client.Timeout = New TimeSpan(0, 0, 160)
+                    Using STS As New StringContent(sptrData_send, Encoding.UTF8, "application/json")
+                        Using client = New HttpClient()
+                            client.DefaultRequestHeaders.Accept.Clear()
+                            client.DefaultRequestHeaders.Accept.Add(
+                                New MediaTypeWithQualityHeaderValue("application/json"))
+                            ' 160 seconds.
+                            client.Timeout = New TimeSpan(0, 0, 160)
 
-                    'http://127.0.0.1/sierrawebapi/api/v1/cfdis3/X-API-KEY/token_sample
-                    If mBolTokenMandala Then mStrUriCompras = mStrUriCompras.TrimEnd("/"c) & "/X-API-KEY/" & mStrTokenCompras
+                            'http://127.0.0.1/sierrawebapi/api/v1/cfdis3/X-API-KEY/token_sample
+                            If mBolTokenMandala Then mStrUriCompras = mStrUriCompras.TrimEnd("/"c) & "/X-API-KEY/" & mStrTokenCompras
 
-                    Dim uri As New Uri(mStrUriCompras)
-                    Dim response As HttpResponseMessage = Nothing
-                    Dim result As String
+                            Dim uri As New Uri(mStrUriCompras)
+                            Dim response As HttpResponseMessage = Nothing
+                            Dim result As String
 
-                    ' ** Enviamos el archivo ** '
-                    response = client.PostAsync(uri, STS).Result
+                            ' ** Enviamos el archivo ** '
+                            response = client.PostAsync(uri, STS).Result
 
-                    ' ** deserealizamos la respuesta del server ** '
-                    Dim statusPost As String = CStr(CInt(response.StatusCode))
-                    Dim sttspostmsg As String = response.StatusCode.ToString
+                            ' ** deserealizamos la respuesta del server ** '
+                            Dim statusPost As String = CStr(CInt(response.StatusCode))
+                            Dim sttspostmsg As String = response.StatusCode.ToString
 
-                    ' Invoices reach SQLite only after the API accepts them, so the local table
-                    ' lists only sent invoices.
-                    If (response.IsSuccessStatusCode) Then
-                        ' ** si todo va bien ** '
-                        result = response.Content.ReadAsStringAsync().Result
-                        strStatus = "POSTED " & filePath & ", " & length.ToString & " bytes. " & vbNewLine & result
-                        WriteActivityLog(strStatus, 0)
-                        ' ** Grabamos las facturas en SQLITE para uso interno y validaciones ulteriores ** '
-                        SaveLastComp(ComprasInternal)
-                    Else
-                        Dim requestInfo As String = response.RequestMessage.ToString
-                        ' The token can be part of the URI, so it is masked before the request
-                        ' text is logged.
-                        If Not String.IsNullOrEmpty(mStrTokenCompras) Then requestInfo = requestInfo.Replace(mStrTokenCompras, "***")
-                        strStatus = "Error POSTING file: " & filePath & " - " & response.StatusCode.ToString & " - " & requestInfo
-                        WriteActivityLog("Error Start!!", 2)
-                        WriteActivityLog(strStatus, 2)
-                        WriteActivityLog("Error End!!", 2)
-                    End If
+                            ' Invoices reach SQLite only after the API accepts them, so the local table
+                            ' lists only sent invoices.
+                            If (response.IsSuccessStatusCode) Then
+                                ' ** si todo va bien ** '
+                                result = response.Content.ReadAsStringAsync().Result
+                                strStatus = "POSTED " & filePath & ", " & length.ToString & " bytes. " & vbNewLine & result
+                                WriteActivityLog(strStatus, 0)
+                                ' ** Grabamos las facturas en SQLITE para uso interno y validaciones ulteriores ** '
+                                SaveLastComp(ComprasInternal)
+                            Else
+                                Dim requestInfo As String = response.RequestMessage.ToString
+                                ' The token can be part of the URI, so it is masked before the request
+                                ' text is logged.
+                                If Not String.IsNullOrEmpty(mStrTokenCompras) Then requestInfo = requestInfo.Replace(mStrTokenCompras, "***")
+                                strStatus = "Error POSTING file: " & filePath & " - " & response.StatusCode.ToString & " - " & requestInfo
+                                WriteActivityLog("Error Start!!", 2)
+                                WriteActivityLog(strStatus, 2)
+                                WriteActivityLog("Error End!!", 2)
+                            End If
+                            response.Dispose()
+                        End Using
+                    End Using
                 Else
                     strStatus = "No hay nuevas compras!"
                     WriteActivityLog(strStatus, 0)
@@ -348,17 +352,18 @@ Public Class FrmCompras
         End With
     End Sub
     Private Sub prepareConnectionForBulkInsert(cn As SQLiteConnection)
-        Call New SQLiteCommand("PRAGMA synchronous=OFF", cn).ExecuteNonQuery()
-        Call New SQLiteCommand("PRAGMA count_changes=OFF", cn).ExecuteNonQuery()
-        Call New SQLiteCommand("PRAGMA journal_mode=MEMORY", cn).ExecuteNonQuery()
-        Call New SQLiteCommand("PRAGMA temp_store=MEMORY", cn).ExecuteNonQuery()
+        Using cmd As New SQLiteCommand("PRAGMA synchronous=OFF", cn) : cmd.ExecuteNonQuery() : End Using
+        Using cmd As New SQLiteCommand("PRAGMA count_changes=OFF", cn) : cmd.ExecuteNonQuery() : End Using
+        Using cmd As New SQLiteCommand("PRAGMA journal_mode=MEMORY", cn) : cmd.ExecuteNonQuery() : End Using
+        Using cmd As New SQLiteCommand("PRAGMA temp_store=MEMORY", cn) : cmd.ExecuteNonQuery() : End Using
     End Sub
 
 #End Region
 
     Private Sub BGWCompras_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles BGWCompras.DoWork
-        ' Saving first makes a manual send use the values currently typed in the form.
-        SaveIni()
+        ' Saving first makes a manual send use the values currently typed in the form. It runs on
+        ' the UI thread, which owns the text boxes.
+        Invoke(New MethodInvoker(AddressOf SaveIni))
         SendFile()
     End Sub
 
@@ -411,8 +416,8 @@ Public Class FrmCompras
     End Function
 
     Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
-        ' Writes 1,000,000 rows (n = 0 to 999999) into the same compras table that SaveLastComp
-        ' fills, all in one transaction.
+        ' Times 1,000,000 inserts (n = 0 to 999999) into the compras table that SaveLastComp fills,
+        ' all in one transaction, which is rolled back so that no test row stays.
         Using conn As SQLiteConnection = New SQLiteConnection(mStrSQLiteConnString)
             Using cmd As SQLiteCommand = New SQLiteCommand(conn)
                 conn.Open()
@@ -437,7 +442,7 @@ Public Class FrmCompras
                         cmd.Parameters.Item("@total").Value = n
                         cmd.ExecuteNonQuery()
                     Next
-                    trans.Commit()
+                    trans.Rollback()
                 End Using
                 Console.WriteLine("{0} seconds with one transaction.", sw.Elapsed.TotalSeconds)
                 conn.Close()

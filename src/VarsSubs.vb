@@ -98,7 +98,7 @@ Module VarsSubs
                 Return True
             Else
                 If CreateIniFile_old(mPathINIFile) Then
-                    ReadIniFile(mPathINIFile)
+                    Return ReadIniFile(mPathINIFile)
                 Else
                     Return False
                 End If
@@ -114,6 +114,7 @@ Module VarsSubs
         WritePrivateProfileString("SierraPdvApi", "BDPdv_SQLServer", System.Net.Dns.GetHostName().ToString & "\SQLEXPRESS,1433", stFileName)
         WritePrivateProfileString("SierraPdvApi", "Reservacion_Plu", "11101", stFileName)
         WritePrivateProfileString("Auditoria", "Establecimiento", "01", stFileName)
+        Return True
     End Function
 
     Public Function Create_DB() As Boolean
@@ -292,7 +293,7 @@ Module VarsSubs
                 ' Defaults are written first, then the reread finds the file, so the recursion
                 ' stops after one level.
                 If CreateIniFile(stFileName) Then
-                    ReadIniFile(mPathINIFile)
+                    ReadIniFile(stFileName)
                 Else
                     Return False
                 End If
@@ -300,7 +301,7 @@ Module VarsSubs
             ' This runs after the connection string is rebuilt, so a new database is created at
             ' the path from the INI. In the recursive case it runs twice, and the second call
             ' skips the existing file.
-            Create_DB()
+            If Not Create_DB() Then Return False
             Return True
         Catch
             Return False
@@ -546,7 +547,7 @@ Module VarsSubs
                 SQLCmdDrop = False
             End If
 
-            Return True
+            Return SQLCmdDrop
         Catch ex As Exception
             WriteActivityLog(ex.Message, 2)
             Return False
@@ -672,16 +673,20 @@ Module VarsSubs
                 Dim instreamWriter As IO.StreamWriter = proc.StandardInput
                 Dim outstreamReader As IO.StreamReader = proc.StandardOutput
                 Dim errstreamReader As IO.StreamReader = proc.StandardError
-                ' en mStr7zMsg se deja la salida del proceso
-                While Not outstreamReader.EndOfStream
-                    Dim Linea As String = outstreamReader.ReadLine()
-                    mStr7zMsg += Linea + vbCrLf
-                End While
+                ' en mStr7zMsg se deja la salida del proceso; se lee en otra tarea mientras se lee
+                ' la salida de errores, para que el proceso no se bloquee con una de las dos llena
+                Dim outTask As Task = Task.Run(Sub()
+                                                   While Not outstreamReader.EndOfStream
+                                                       Dim Linea As String = outstreamReader.ReadLine()
+                                                       mStr7zMsg += Linea + vbCrLf
+                                                   End While
+                                               End Sub)
                 ' si hubiera un error, se agrega a mStr7zMsgError
                 While Not errstreamReader.EndOfStream
                     Dim Linea As String = errstreamReader.ReadLine()
                     mStr7zMsgError += Linea + vbCrLf
                 End While
+                outTask.Wait()
                 instreamWriter.Close()
                 proc.WaitForExit()
                 mExitCode = proc.ExitCode

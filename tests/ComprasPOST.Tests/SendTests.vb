@@ -157,6 +157,10 @@ Public Class SendTests
         Dim saved As String = If(File.Exists(cfg & "settings.ini"), File.ReadAllText(cfg & "settings.ini"), Nothing)
         Dim db As String = servers.Folder & "/post_" & Guid.NewGuid.ToString("N") & ".db"
         Dim before As String() = servers.Posted()
+        Dim shortcuts As String = Path.GetPathRoot(Environment.SystemDirectory & Path.DirectorySeparatorChar) & "SierraWebApi"
+        Dim existed As Boolean = Directory.Exists(shortcuts)
+        Directory.CreateDirectory(shortcuts)
+        File.Delete(shortcuts & "/Compras_POST.lnk")
         Directory.CreateDirectory(cfg)
         File.WriteAllText(cfg & "settings.ini", String.Join(vbLf, "[SierraPdvApi]",
             "UriCompras = http://127.0.0.1:" & servers.ApiPort & "/api/compras", "TokenCompras = " & Servers.Token, "[Auditoria]", "Establecimiento = 001",
@@ -165,8 +169,10 @@ Public Class SendTests
         Try
             Dim run As Process = Process.Start(New ProcessStartInfo("mono", """" & GetType(FrmCompras).Assembly.Location & """ /post") With {.UseShellExecute = False})
             Assert.True(run.WaitForExit(60000), "ComprasPOST /post did not end")
+            Assert.False(File.Exists(shortcuts & "/Compras_POST.lnk"), "a scheduled run goes on after sending")
         Finally
             If saved Is Nothing Then File.Delete(cfg & "settings.ini") Else File.WriteAllText(cfg & "settings.ini", saved)
+            If Not existed Then Directory.Delete(shortcuts, True)
         End Try
         Assert.Equal(3, JObject.Parse(File.ReadAllText(servers.Posted().Except(before).Single()))("compras").Count)
         Assert.Equal(7L, Scalar("SELECT lastCon FROM lastRun", db))

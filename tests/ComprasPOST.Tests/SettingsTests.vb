@@ -27,6 +27,7 @@ Public Class SettingsTests
         Assert.True(File.Exists(other))
         Assert.Equal(0L, Scalar("SELECT lastCount FROM lastRun"))
         File.Delete(other)
+        Assert.False(ReadIni("[Compras]" & vbLf & "SQLiteDBFile = " & other & ".missing/ComprasPOST.db" & vbLf))
     End Sub
 
     <Fact>

@@ -73,7 +73,7 @@ Public Class WindowTests
     End Sub
 
     <Fact>
-    Public Sub Button1PutsAMillionRowsInOneTransaction()
+    Public Sub Button1TimesAMillionInsertsAndLeavesNoRow()
         NewDocs()
         Dim output As New StringWriter
         Dim console As TextWriter = System.Console.Out
@@ -85,7 +85,7 @@ Public Class WindowTests
                 System.Console.SetOut(console)
             End Try
         End Using
-        Assert.Equal(1000000L, Scalar("SELECT COUNT(*) FROM compras"))
+        Assert.Equal(0L, Scalar("SELECT COUNT(*) FROM compras"))
         Assert.Matches("^[\d.,]+ seconds with one transaction\.", output.ToString)
     End Sub
 

@@ -17,8 +17,8 @@ Public Class FrmCompras
 
 
     Private Sub FrmCompras_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-        Dim myStr As New String(String.Empty)
-        Dim str As New String(String.Empty)
+        Dim myStr As String = String.Empty
+        Dim str As String = String.Empty
         NUpDw.Value = 10
 
         TxbTaskClear()
@@ -69,7 +69,7 @@ Public Class FrmCompras
             ' Only the root folder is searched. If it holds no tasks, the result stays an empty
             ' string.
             For Each t As Microsoft.Win32.TaskScheduler.Task In ts.GetFolder("\").Tasks
-                If t.Name.ToString = tName Then
+                If t.Name = tName Then
                     ' Item(0) is the single TimeTrigger that Create_task adds.
                     str = "Datos de tarea programada: (" & " " & t.Definition.Triggers.Item(0).ToString & " )"
                     Exit For
@@ -274,8 +274,8 @@ Public Class FrmCompras
         mStrTokenCompras = TxbToken.Text.Trim
         mStrOpeLic = TxbSvrLic.Text.Trim
 
-        Dim myStr As String = New String(String.Empty)
-        Dim str As String = New String(String.Empty)
+        Dim myStr As String = String.Empty
+        Dim str As String = String.Empty
 
         If (SaveIniFile(mPathINIFile)) Then
             myStr = DateTime.Now.ToString("yyyy/MM/dd HH:mm:ss") & " - " & "Datos grabados correctamente."

@@ -3,8 +3,8 @@ Imports System.Runtime.InteropServices
 Imports System.Data.SQLite
 
 Module VarsSubs
-    Public mDllStatus As String = New String(String.Empty)
-    Public mDllMsg As String = New String(String.Empty)
+    Public mDllStatus As String = String.Empty
+    Public mDllMsg As String = String.Empty
 
     ''' <summary>
     ''' Every path below derives from the root of the Windows system drive. With Windows in
@@ -111,7 +111,7 @@ Module VarsSubs
     End Function
 
     Public Function CreateIniFile_old(ByVal stFileName As String) As Boolean
-        WritePrivateProfileString("SierraPdvApi", "BDPdv_SQLServer", System.Net.Dns.GetHostName().ToString & "\SQLEXPRESS,1433", stFileName)
+        WritePrivateProfileString("SierraPdvApi", "BDPdv_SQLServer", System.Net.Dns.GetHostName() & "\SQLEXPRESS,1433", stFileName)
         WritePrivateProfileString("SierraPdvApi", "Reservacion_Plu", "11101", stFileName)
         WritePrivateProfileString("Auditoria", "Establecimiento", "01", stFileName)
         Return True
@@ -319,7 +319,7 @@ Module VarsSubs
 
             s = c.Sections.Add("SierraPdvApi")
             ' The default is the local machine's SQLEXPRESS instance on TCP port 1433.
-            k = s.Keys.Add("BDPdv_SQLServer", System.Net.Dns.GetHostName().ToString & "\SQLEXPRESS,1433")
+            k = s.Keys.Add("BDPdv_SQLServer", System.Net.Dns.GetHostName() & "\SQLEXPRESS,1433")
             k = s.Keys.Add("UriTickets", "https://compras.example/proyecto-x/api/captura_tickets/")
             k = s.Keys.Add("TokenTickets", "YOUR_API_TOKEN")
             k = s.Keys.Add("UriCompras", "https://compras.example/proyecto-x/api/captura_compras/")
@@ -341,7 +341,7 @@ Module VarsSubs
             k = s.Keys.Add("amex", "92104")
 
             s = c.Sections.Add("Compras")
-            k = s.Keys.Add("BDOpe_SQLServer", System.Net.Dns.GetHostName().ToString & "\SQLEXPRESS,1433")
+            k = s.Keys.Add("BDOpe_SQLServer", System.Net.Dns.GetHostName() & "\SQLEXPRESS,1433")
             k = s.Keys.Add("BDOpe_SQLServer_Lic", "000999")
             ' The current database path is stored so that later runs open the same file.
             k = s.Keys.Add("SQLiteDBFile", mPathDBFile)

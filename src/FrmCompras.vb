@@ -63,13 +63,11 @@ Public Class FrmCompras
     End Sub
     Public Function List_task() As String
         Dim str As String = String.Empty
-        Dim tName As String
         Try
-            tName = strNombreTarea
             ' Only the root folder is searched. If it holds no tasks, the result stays an empty
             ' string.
             For Each t As Microsoft.Win32.TaskScheduler.Task In ts.GetFolder("\").Tasks
-                If t.Name = tName Then
+                If t.Name = strNombreTarea Then
                     ' Item(0) is the single TimeTrigger that Create_task adds.
                     str = "Datos de tarea programada: (" & " " & t.Definition.Triggers.Item(0).ToString & " )"
                     Exit For
@@ -90,7 +88,6 @@ Public Class FrmCompras
             ' now, then it repeats every 10 minutes.
             Dim minutes_between As Integer = CInt(NUpDw.Value)
             taskStartTime = DateTime.Now.AddMinutes(minutes_between)
-            Dim sTaskName As String = strNombreTarea
             Dim td As Microsoft.Win32.TaskScheduler.TaskDefinition = ts.NewTask
             Dim name As String = Assembly.GetExecutingAssembly.Location
 
@@ -122,7 +119,7 @@ Public Class FrmCompras
 
             ' The name must match strNombreTarea, because List_task looks for it there in the root
             ' folder.
-            ts.RootFolder.RegisterTaskDefinition(sTaskName, td)
+            ts.RootFolder.RegisterTaskDefinition(strNombreTarea, td)
 
         Catch ex As Exception
             MsgBox(ex.Message)
@@ -153,7 +150,6 @@ Public Class FrmCompras
     Public Sub SendFile()
         Dim strStatus As String
 
-        Dim Lastrun_data As New PdvOrders_Structures.lastRun_Data
         Dim filePath As String = mPathAppDocs & "Data\compras.json"
 
         TxbTaskClear()
@@ -216,10 +212,6 @@ Public Class FrmCompras
 
                             ' ** Enviamos el archivo ** '
                             response = client.PostAsync(uri, STS).Result
-
-                            ' ** deserealizamos la respuesta del server ** '
-                            Dim statusPost As String = CStr(CInt(response.StatusCode))
-                            Dim sttspostmsg As String = response.StatusCode.ToString
 
                             ' Invoices reach SQLite only after the API accepts them, so the local table
                             ' lists only sent invoices.

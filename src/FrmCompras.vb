@@ -154,7 +154,7 @@ Public Class FrmCompras
 
         TxbTaskClear()
 
-        Dim sptrData As String = New SierraApiPdv.OpeCompras().GenerateCompras("today")
+        Dim strComprasInternal As String = New SierraApiPdv.OpeCompras().GenerateCompras("today")
 
         Dim ComprasInternal As PdvOrders_Structures.ComprasInternal
         ' ** Grabamos el archivo comprasInternal.json ** '
@@ -164,14 +164,14 @@ Public Class FrmCompras
             ' write failure is only logged and the run goes on.
             Using file As StreamWriter = New StreamWriter(mPathAppDocs & "Data\comprasInternal.json", False, encoding:=objEncoding)
                 ' ** Grabamos el archivo data ** '
-                file.Write(sptrData)
+                file.Write(strComprasInternal)
             End Using
         Catch ex As Exception
             WriteActivityLog("No se puede grabar archivo comprasInternal.json" & " - " & ex.Message, 2)
         End Try
 
         ' This parse is outside any Try, so malformed output reaches the caller as an exception.
-        ComprasInternal = JsonConvert.DeserializeObject(Of PdvOrders_Structures.ComprasInternal)(sptrData)
+        ComprasInternal = JsonConvert.DeserializeObject(Of PdvOrders_Structures.ComprasInternal)(strComprasInternal)
         ' ** Si el status del resultado es true procedemos a subir el archivo **'
         If ComprasInternal.status = "200" Then
             ' ** Creamos la carpeta docs ** '
@@ -181,12 +181,12 @@ Public Class FrmCompras
             Try
                 ' Only comprasResponse goes to the API. The facturas list is kept for the local
                 ' SQLite record.
-                Dim sptrData_send As String = JsonConvert.SerializeObject(ComprasInternal.comprasResponse, Formatting.Indented)
+                Dim strComprasSend As String = JsonConvert.SerializeObject(ComprasInternal.comprasResponse, Formatting.Indented)
                 Try
                     Dim objEncoding = New UTF8Encoding(False)
                     Using file As StreamWriter = New StreamWriter(filePath, False, encoding:=objEncoding)
                         ' ** Grabamos el archivo data ** '
-                        file.Write(sptrData_send)
+                        file.Write(strComprasSend)
                     End Using
                 Catch ex As Exception
                     WriteActivityLog("No se puede grabar archivo compras.json" & " - " & ex.Message, 2)
@@ -194,8 +194,8 @@ Public Class FrmCompras
 
                 ' lastCount 0 means nothing is posted and no rows are stored.
                 If ComprasInternal.lastRun.lastCount > 0 Then
-                    Dim length As Integer = sptrData_send.Length
-                    Using STS As New StringContent(sptrData_send, Encoding.UTF8, "application/json")
+                    Dim length As Integer = strComprasSend.Length
+                    Using jsonContent As New StringContent(strComprasSend, Encoding.UTF8, "application/json")
                         Using client = New HttpClient()
                             client.DefaultRequestHeaders.Accept.Clear()
                             client.DefaultRequestHeaders.Accept.Add(
@@ -211,7 +211,7 @@ Public Class FrmCompras
                             Dim result As String
 
                             ' ** Enviamos el archivo ** '
-                            response = client.PostAsync(uri, STS).Result
+                            response = client.PostAsync(uri, jsonContent).Result
 
                             ' Invoices reach SQLite only after the API accepts them, so the local table
                             ' lists only sent invoices.

@@ -582,7 +582,7 @@ Module VarsSubs
                         FOR ATTACH'
                         EXEC (@sql)
 
-                        -- 5 - Switch owner to system admin
+                        -- Switch owner to system admin
                         SET @sql = N'ALTER AUTHORIZATION ON DATABASE::' + QUOTENAME(@dbName) + N' TO SA'
                         EXEC (@sql)"
 

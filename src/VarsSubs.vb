@@ -640,7 +640,6 @@ Module VarsSubs
     ''' </summary>
     Public Function _7zUn7z(ByVal strFile As String, ByVal strDest As String, Optional ByVal strFiles As String = "") As Boolean
         Dim proc As New Process()
-        Dim s7zExe As String
         Dim args As String
         Dim dirInfo As System.IO.DirectoryInfo
         Try
